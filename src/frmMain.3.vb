@@ -77,6 +77,7 @@ Partial Public Class frmMain
         Dim intNextPageNumber As Integer = 0
 
         cmdDoc.Connection = conSrc
+        strConnectionString = conDest.ConnectionString
         conNew.ConnectionString = strConnectionString
         conNew.Open()
         cmdDocData.Connection = conNew

@@ -363,6 +363,8 @@ Partial Public Class frmMain
             schemaIniContents &= "Col17=Created Text" & vbCrLf
             schemaIniContents &= "Col18=FileName Text" & vbCrLf & vbCrLf
 
+            File.WriteAllText(srcDir & "schema.ini", schemaIniContents)
+
             'Copy the metadata file as a text file
             If Not File.Exists(srcDir & "\" & infoFileName) Then
                 ' The .000 metadata is copied once as a .txt into the source root so the ODBC text
