@@ -50,13 +50,13 @@ Partial Class frmMain
         '
         'txtSrcDatabase
         '
-        Me.txtSrcDatabase.Location = New System.Drawing.Point(130, 12)
+        Me.txtSrcDatabase.Location = New System.Drawing.Point(150, 12)
         Me.txtSrcDatabase.Name = "txtSrcDatabase"
-        Me.txtSrcDatabase.Size = New System.Drawing.Size(300, 20)
+        Me.txtSrcDatabase.Size = New System.Drawing.Size(290, 20)
         '
         'btnSrcFile
         '
-        Me.btnSrcFile.Location = New System.Drawing.Point(436, 10)
+        Me.btnSrcFile.Location = New System.Drawing.Point(446, 10)
         Me.btnSrcFile.Name = "btnSrcFile"
         Me.btnSrcFile.Size = New System.Drawing.Size(75, 23)
         Me.btnSrcFile.Text = "Browse..."
@@ -70,13 +70,13 @@ Partial Class frmMain
         '
         'txtSrcImages
         '
-        Me.txtSrcImages.Location = New System.Drawing.Point(130, 41)
+        Me.txtSrcImages.Location = New System.Drawing.Point(150, 41)
         Me.txtSrcImages.Name = "txtSrcImages"
-        Me.txtSrcImages.Size = New System.Drawing.Size(300, 20)
+        Me.txtSrcImages.Size = New System.Drawing.Size(290, 20)
         '
         'btnImageBrowse
         '
-        Me.btnImageBrowse.Location = New System.Drawing.Point(436, 39)
+        Me.btnImageBrowse.Location = New System.Drawing.Point(446, 39)
         Me.btnImageBrowse.Name = "btnImageBrowse"
         Me.btnImageBrowse.Size = New System.Drawing.Size(75, 23)
         Me.btnImageBrowse.Text = "Browse..."
@@ -90,9 +90,9 @@ Partial Class frmMain
         '
         'txtDestDatabase
         '
-        Me.txtDestDatabase.Location = New System.Drawing.Point(130, 70)
+        Me.txtDestDatabase.Location = New System.Drawing.Point(150, 70)
         Me.txtDestDatabase.Name = "txtDestDatabase"
-        Me.txtDestDatabase.Size = New System.Drawing.Size(300, 20)
+        Me.txtDestDatabase.Size = New System.Drawing.Size(290, 20)
         '
         'lblDepartment
         '
@@ -104,36 +104,36 @@ Partial Class frmMain
         'cboDepartments
         '
         Me.cboDepartments.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
-        Me.cboDepartments.Location = New System.Drawing.Point(130, 99)
+        Me.cboDepartments.Location = New System.Drawing.Point(150, 99)
         Me.cboDepartments.Name = "cboDepartments"
-        Me.cboDepartments.Size = New System.Drawing.Size(300, 21)
+        Me.cboDepartments.Size = New System.Drawing.Size(290, 21)
         '
         'radCopy
         '
-        Me.radCopy.AutoSize = True
         Me.radCopy.Checked = True
-        Me.radCopy.Location = New System.Drawing.Point(130, 128)
+        Me.radCopy.Location = New System.Drawing.Point(150, 128)
+        Me.radCopy.Size = New System.Drawing.Size(60, 20)
         Me.radCopy.Name = "radCopy"
         Me.radCopy.Text = "Copy"
         '
         'radCopySkip
         '
-        Me.radCopySkip.AutoSize = True
-        Me.radCopySkip.Location = New System.Drawing.Point(200, 128)
+        Me.radCopySkip.Location = New System.Drawing.Point(215, 128)
+        Me.radCopySkip.Size = New System.Drawing.Size(140, 20)
         Me.radCopySkip.Name = "radCopySkip"
         Me.radCopySkip.Text = "Copy, skip existing"
         '
         'RadioButton1
         '
-        Me.RadioButton1.AutoSize = True
-        Me.RadioButton1.Location = New System.Drawing.Point(340, 128)
+        Me.RadioButton1.Location = New System.Drawing.Point(360, 128)
+        Me.RadioButton1.Size = New System.Drawing.Size(70, 20)
         Me.RadioButton1.Name = "RadioButton1"
         Me.RadioButton1.Text = "Move"
         '
         'chkSearch
         '
         Me.chkSearch.AutoSize = True
-        Me.chkSearch.Location = New System.Drawing.Point(130, 154)
+        Me.chkSearch.Location = New System.Drawing.Point(150, 154)
         Me.chkSearch.Name = "chkSearch"
         Me.chkSearch.Text = "Search subfolders"
         '
@@ -142,13 +142,13 @@ Partial Class frmMain
         Me.lstConversions.Items.AddRange(New Object() {"Book Types", "Instruments", "Cities and Subdivisions", "Documents", _
             "Oracle Documents", "Legal Notes", "Spiritwood Legals", "Legals", "Parties", "Marriage Licenses", "Customers", _
             "Party Addresses", "Related Docs", "Assessor Numbers", "Images Cyririo WY", "Images Ralvonix", "Images"})
-        Me.lstConversions.Location = New System.Drawing.Point(130, 180)
+        Me.lstConversions.Location = New System.Drawing.Point(150, 180)
         Me.lstConversions.Name = "lstConversions"
-        Me.lstConversions.Size = New System.Drawing.Size(300, 225)
+        Me.lstConversions.Size = New System.Drawing.Size(290, 225)
         '
         'btnConvert
         '
-        Me.btnConvert.Location = New System.Drawing.Point(436, 180)
+        Me.btnConvert.Location = New System.Drawing.Point(446, 180)
         Me.btnConvert.Name = "btnConvert"
         Me.btnConvert.Size = New System.Drawing.Size(75, 23)
         Me.btnConvert.Text = "Convert"
@@ -161,7 +161,7 @@ Partial Class frmMain
         '
         'frmMain
         '
-        Me.ClientSize = New System.Drawing.Size(524, 444)
+        Me.ClientSize = New System.Drawing.Size(534, 444)
         Me.Controls.Add(Me.lblSrcDatabase)
         Me.Controls.Add(Me.txtSrcDatabase)
         Me.Controls.Add(Me.btnSrcFile)

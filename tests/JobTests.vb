@@ -114,4 +114,30 @@ Public Class JobTests
         Assert.Equal("Oracle Documents conversion finished.", RunConversion("Oracle Documents", source, db))
     End Sub
 
+    <Fact>
+    Public Sub ImagesKeepsAnExistingPageOnCopySkipAndTakesTheFileOnMove()
+        Dim db As String = NewDestination()
+        Dim skipFolder As String = NewFolder(), moveFolder As String = NewFolder()
+        Dim day As String = Path.Combine(Rows(db, "SELECT OptionValue FROM Options")(0), "Images", "Recorder", "1900", "Jan", "01")
+        Execute(db, "CREATE TABLE ConversionKey ([DocID] int, [DocumentID] varchar(50), [AttachmentID] varchar(50))")
+        Directory.CreateDirectory(day)
+        File.WriteAllText(Path.Combine(day, "11111111-0001.tif"), "kept")
+        File.WriteAllText(Path.Combine(skipFolder, "11111111001.TIF"), "new")
+        File.WriteAllText(Path.Combine(moveFolder, "22222222001.TIF"), "moved")
+
+        Try
+            OnFormThread(Sub() Form.radCopySkip.Checked = True)
+            RunConversion("Images", "", db, skipFolder)
+            OnFormThread(Sub() Form.RadioButton1.Checked = True)
+            RunConversion("Images", "", db, moveFolder)
+        Finally
+            OnFormThread(Sub() Form.radCopy.Checked = True)
+        End Try
+
+        Assert.Equal("kept", File.ReadAllText(Path.Combine(day, "11111111-0001.tif")))
+        Assert.Equal("moved", File.ReadAllText(Path.Combine(day, "22222222-0001.tif")))
+        Assert.False(File.Exists(Path.Combine(moveFolder, "22222222001.TIF")))
+        Assert.Equal({"11111111-0001.tif", "22222222-0001.tif"}, Rows(db, "SELECT FileName FROM Images ORDER BY ImageID"))
+    End Sub
+
 End Class
