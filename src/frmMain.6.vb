@@ -194,6 +194,7 @@ Partial Public Class frmMain
 
             'Initialization
             oldDocID = String.Empty
+            oldRelatedDocID = String.Empty
 
             If Not IsDBNull(drSrc("CROSS REFERENCE")) Then oldDocID = Trim(drSrc("CROSS REFERENCE"))
             If Not IsDBNull(drSrc("CROSS REFERENCE #")) Then oldRelatedDocID = Trim(drSrc("CROSS REFERENCE #"))

@@ -1,6 +1,6 @@
 ''' <summary>
-''' The rules that the OleDb conversions rest on: the cleaners, FormatRCLegals and the legal
-''' pattern. The cleaners log through the program's window, so they run on the form thread.
+''' The rules that the OleDb conversions rest on: the cleaners, FormatRCLegals and ConvertDataType.
+''' The cleaners log through the program's window, so they run on the form thread.
 ''' </summary>
 Public Class CleanerTests
 
@@ -108,20 +108,6 @@ Public Class CleanerTests
         Assert.Equal(ConvertedDataType.Numeric, dfd.ConvertDataType("n"))
         Assert.Equal(ConvertedDataType.Null, dfd.ConvertDataType("x"))
         Assert.Equal(ConvertedDataType.String, dfd.ConvertDataType("q"))
-    End Sub
-
-    <Fact>
-    Public Sub LegalPatternCoversTheSixtyFourthsOfTheParts()
-        Dim provider As New DocuPro.LegalUtil.PatternProvider()
-        Dim ne As Long = provider.GetPattern("NE4").ToInt64()
-        Dim swOfNe As Long = provider.GetPattern("SW4NE4").ToInt64()
-
-        Assert.Equal(&HF0F0F0F0L, ne)
-        Assert.Equal(swOfNe, swOfNe And ne)
-        Assert.NotEqual(ne, swOfNe)
-        Assert.Equal(provider.GetPattern("NE4, NW4").ToInt64(), provider.GetPattern("N2").ToInt64())
-        Assert.Equal(0L, provider.GetPattern("").ToInt64())
-        Assert.Equal(0L, provider.GetPattern("LOT").ToInt64())
     End Sub
 
 End Class

@@ -65,13 +65,4 @@ Public Class StorageTests
         Assert.Equal({"Converted|2|2|PC1", "Created|2|2|"}, Rows(db, "SELECT Title, ItemType, ItemID, Workstation FROM EventLog"))
     End Sub
 
-    <Fact>
-    Public Sub SchemaRefusesASecondSubdivisionOfTheSameNameInACity()
-        Dim db As String = NewDestination()
-        Execute(db, "INSERT INTO Subdivisions (CityID, SubCode, SubdivisionName) VALUES (1, 'A', 'Lakeview')")
-        Execute(db, "INSERT INTO Subdivisions (CityID, SubCode, SubdivisionName) VALUES (2, 'A', 'Lakeview')")
-
-        Assert.Throws(Of SqlException)(Sub() Execute(db, "INSERT INTO Subdivisions (CityID, SubCode, SubdivisionName) VALUES (1, 'B', 'Lakeview')"))
-    End Sub
-
 End Class

@@ -2,6 +2,7 @@ Imports System.Collections.Concurrent
 Imports System.Configuration
 Imports System.Data.SqlClient
 Imports System.Threading
+Imports Mono.Data.Sqlite
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
@@ -103,6 +104,22 @@ Module TestSupport
         Dim folder As String = Path.Combine(Path.GetTempPath(), "melterex-" & Guid.NewGuid().ToString("N").Substring(0, 12))
         Directory.CreateDirectory(folder)
         Return folder
+    End Function
+
+    ''' <summary>
+    ''' A new SQLite file standing for the Access source (the OleDb stand-in reads it), holding what
+    ''' the statements make.
+    ''' </summary>
+    Public Function NewSource(ByVal ParamArray statements() As String) As String
+        Dim file As String = Path.Combine(NewFolder(), "source.db")
+        Using con As New SqliteConnection("Data Source=" & file), cmd = con.CreateCommand()
+            con.Open()
+            For Each statement In statements
+                cmd.CommandText = statement
+                cmd.ExecuteNonQuery()
+            Next
+        End Using
+        Return file
     End Function
 
     Public Sub Execute(ByVal database As String, ByVal sql As String, ByVal ParamArray values() As Object)
