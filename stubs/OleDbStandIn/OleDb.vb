@@ -96,6 +96,7 @@ Namespace Global.System.Data.OleDb
             Return New OleDbDataReader(New SqliteCommand(CommandText, Connection.Sqlite).ExecuteReader())
         End Function
 
+        ' Each ExecuteReader runs its own SQLite command, so the command holds nothing to release.
         Public Sub Dispose()
         End Sub
 
