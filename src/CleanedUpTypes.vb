@@ -71,8 +71,7 @@ Public Class CleanedUpLegal
     Public Property Notes As String
     Public Property Legal As String
     Public Property Sort As Integer
-    ' Starts empty: LegalTextCleaner reads its Length when a SurveyName field is listed.
-    Public Property SurveyName As String = String.Empty
+    Public Property SurveyName As String
 End Class
 
 ''' <summary>

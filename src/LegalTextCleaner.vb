@@ -178,14 +178,24 @@ Public Class LegalTextCleaner
                     cleanedUpLegal.Sort = sort
 
                 Case "SurveyName"
+                    cleanedUpLegal.SurveyName = dirtyField.SingleValue
                     If cleanedUpLegal.SurveyName.Length > 256 Then
-                        frmMain.WriteLogEntry(cleanedUpLegal.DocNumber & "> truncating Survey Name " & cleanedUpLegal.SurveyName)
+                        frmMain.WriteLogEntry(docnumber & "> truncating Survey Name " & cleanedUpLegal.SurveyName)
                         cleanedUpLegal.SurveyName = cleanedUpLegal.SurveyName.Substring(0, 256)
                     End If
 
 
             End Select
         Next
+
+        ' The quarter fields make one aliquot part, smallest first, which leads the LEGAL parts.
+        If Not String.IsNullOrEmpty(sLegalQtr) Then
+            If String.IsNullOrEmpty(cleanedUpLegal.Legal) Then
+                cleanedUpLegal.Legal = sLegalQtr
+            Else
+                cleanedUpLegal.Legal = sLegalQtr & ", " & cleanedUpLegal.Legal
+            End If
+        End If
 
         Return cleanedUpLegal
     End Function

@@ -149,9 +149,9 @@ Partial Public Class frmMain
             'Testing this to see if idoc images are put into DOCUMENTDATA or DOCUMENTDATA2
             strSQL = "SELECT DOCUMENTDATA FROM DOCUMENTDATA WHERE DOCUMENTID = '" & SqlSafe(strDocID) & "'"
             cmdSrc.CommandText = strSQL
-            ' ExecuteScalar returns Nothing when DOCUMENTDATA has no row for this document. In
-            ' that case the document's data is read from DOCUMENTDATA2 instead.
-            claImageData = DirectCast(cmdSrc.ExecuteScalar, Byte())
+            ' TryCast gives Nothing when DOCUMENTDATA has no row for this document or a null data
+            ' column. In that case the document's data is read from DOCUMENTDATA2 instead.
+            claImageData = TryCast(cmdSrc.ExecuteScalar, Byte())
 
             If claImageData IsNot Nothing Then
                 strDataTable = "DOCUMENTDATA"
@@ -163,7 +163,7 @@ Partial Public Class frmMain
 
             Dim claIdoc As Byte()
 
-            claIdoc = DirectCast(cmdSrc.ExecuteScalar, Byte())
+            claIdoc = TryCast(cmdSrc.ExecuteScalar, Byte())
 
             Dim strIdocNotes As String
 
@@ -180,6 +180,7 @@ Partial Public Class frmMain
         cmdDoc.Dispose()
         cmdDocData.Dispose()
         cmdDest.Dispose()
+        conNew.Close()
 
 
     End Sub
@@ -385,8 +386,8 @@ Partial Public Class frmMain
                 ' rows it changed.
                 Me.WriteLogEntry(strDocNo & "> Updated legals for " & strCity & " " & strSub & " Sort " & intSort)
             Catch ex As Exception
-                ' The exception text is not logged, and the loop goes on with the next row.
-                WriteLogEntry(strDocNo & " exception occurred updating legal record")
+                ' The exception is logged, and the loop goes on with the next row.
+                WriteLogEntry(strDocNo & " exception occurred updating legal record: " & ex.Message)
 
             End Try
         End While
@@ -433,7 +434,7 @@ Partial Public Class frmMain
         strSQL = "SELECT DISTINCT [DOCUMENT #], [SECTION], [TOWNSHIP], " & _
                 "[RANGE], [LEGAL],[CTY/TWP], [CTY/TWP ADDITIONAL], " & _
                 "[BLOCK], [LOT] " & _
-                "FROM RC47FILES_RCDTL WHERE [DOCUMENT #] = '0X176043'"
+                "FROM RC47FILES_RCDTL"
         cmdSrc.CommandText = strSQL
         daLegals.SelectCommand = cmdSrc
         daLegals.Fill(dtLegals)
@@ -797,7 +798,7 @@ Partial Public Class frmMain
 
         Dim strLegalNote As String
 
-        strSQL = "SELECT * FROM RC47FILES_RCDSC WHERE [DOCUMENT] = '0X176043' " & _
+        strSQL = "SELECT * FROM RC47FILES_RCDSC " & _
         "ORDER BY [DOCUMENT]"
         ' A fresh table is used because Fill appends to any rows already in a table.
         dtLegals = New DataTable
@@ -819,9 +820,9 @@ Partial Public Class frmMain
             intDocID = GetKeyId(conDest, strDocNo)
             UpdateStatus("Converting legal notes for doc " & strDocNo, False)
 
-            ' Notes for a document are written only when the first row of the next document is
-            ' read. The update uses strPrevDoc and the text gathered so far, then the buffer and
-            ' counter are cleared for the new document.
+            ' Notes for a document are written when the first row of the next document is read,
+            ' and for the last document after the loop. The update uses strPrevDoc and the text
+            ' gathered so far, then the buffer and counter are cleared for the new document.
             If strDocNo <> strPrevDoc Then
                 ' On the first row strPrevDoc is empty, so nothing is written yet.
                 If Not String.IsNullOrEmpty(strPrevDoc) Then
@@ -849,6 +850,13 @@ Partial Public Class frmMain
             strPrevDoc = strDocNo
         End While
         drLegals.Close()
+
+        If Not String.IsNullOrEmpty(strPrevDoc) Then
+            cmdDest.CommandText = "UPDATE Legals Set Notes = @notes WHERE DocID = @docID"
+            cmdDest.Parameters.AddWithValue("@notes", strLegalNote)
+            cmdDest.Parameters.AddWithValue("@docID", GetKeyId(conDest, strPrevDoc))
+            cmdDest.ExecuteNonQuery()
+        End If
 
         cmdSrc.Dispose()
         cmdDetail.Dispose()

@@ -1130,6 +1130,7 @@ Partial Public Class frmMain
         Loop
 
         ' These run only when the loop finishes without an exception.
+        drSrc.Close()
         cmdSrc.Dispose()
         cmdIns.Dispose()
         cmdDest.Dispose()

@@ -146,13 +146,14 @@ Partial Public Class frmMain
             ' A party ID of 0 means no grantee was found for this doc and record number, so the
             ' address is logged instead of inserted.
             If partyID <> 0 Then
-                If address1 + address2 + city + state <> "" And (zip <> "" Or zip <> "00000-0000") Then
+                If address1 + address2 + city + state <> "" And (zip <> "" And zip <> "00000-0000") Then
                     sqlDest = "INSERT INTO PartyAddresses ([PartyID], [Address1], [Address2], [City], [State], [Zip]) VALUES (" & _
                     partyID & ", '" & SqlSafe(address1) & "', '" & SqlSafe(address2) & "', '" & SqlSafe(city) & "', '" & SqlSafe(state) & "', '" & SqlSafe(zip) & "')"
                     cmdDest.CommandText = sqlDest
                     Try
                         cmdDest.ExecuteNonQuery()
                     Catch ex As Exception
+                        WriteLogEntry(docNumber & "> exception occurred writing party address: " & ex.Message)
                     End Try
                 End If
             Else
@@ -279,6 +280,7 @@ Partial Public Class frmMain
             End If
 
         Loop
+        drSrc.Close()
         cmdDest.Dispose() : cmdSrc.Dispose()
 
     End Sub
@@ -335,7 +337,7 @@ Partial Public Class frmMain
 
         'Loop through the *.000 files (i.e. metadata)
         For Each fileInfo As FileInfo In dirInfo.GetFiles("*.000", SearchOption.AllDirectories)
-            Dim infoDir As String = dirInfo.FullName
+            Dim infoDir As String = fileInfo.DirectoryName
             Dim infoFileName As String = fileInfo.Name
 
             'Convert the file name from ImgInfo.000 to ImgInfo.txt
@@ -400,6 +402,10 @@ Partial Public Class frmMain
                     ' uses the first 4, middle 2 and last 2 characters, so only an 8-character
                     ' value splits right.
                     createdTemp = Microsoft.VisualBasic.Left(createdTemp, 4) & "-" & createdTemp.Substring(4, 2) & "-" & Microsoft.VisualBasic.Right(createdTemp, 2)
+                Else
+                    ' A page with no Created date is filed under 1 January 1900.
+                    WriteLogEntry(docNumber & "> no Created date for " & fileName & ". Defaulting to 1/1/1900.")
+                    createdTemp = "1900-01-01"
                 End If
                 created = DateValue(createdTemp)
                 ' The doubled backslashes make Format emit literal separators, giving

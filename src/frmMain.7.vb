@@ -259,6 +259,7 @@ Partial Public Class frmMain
                 End If
 
             End While
+            dtrSrc.Close()
 
             If chkSearch.Checked Then
                 intSearch = "1"
@@ -323,7 +324,11 @@ Partial Public Class frmMain
 
             ' The file name holds the document number in its first 8 characters and the page in
             ' the next 3. For example, "12345678003.TIF" gives document "12345678", page 3 and new
-            ' file "12345678-0003.tif". A name shorter than 11 characters makes Substring throw.
+            ' file "12345678-0003.tif". A name shorter than 11 characters is logged and skipped.
+            If sourceFileName.Length < 11 Then
+                WriteLogEntry(sourceFileName & " file name holds no document number and page")
+                Continue For
+            End If
             Dim docNumber As String = sourceFileName.Substring(0, 8)
 
             Dim part_2 As Integer = GetKeyId(conDest, docNumber)
@@ -358,6 +363,9 @@ Partial Public Class frmMain
 
                         cmdDest.ExecuteNonQuery()
                     Catch ex As Exception
+                        ' Without the new document its pages can't be keyed, so the file is left.
+                        WriteLogEntry(docNumber & " exception occurred adding document: " & ex.Message)
+                        Continue For
                     End Try
 
 

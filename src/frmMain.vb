@@ -102,7 +102,7 @@ Partial Public Class frmMain
             instCode = String.Empty
             dirtyFieldList = New List(Of DirtyFieldData)
 
-            instCode = Trim(drSrc("DOCUMENT TYPE CODE")) & String.Empty
+            instCode = Trim(drSrc("DOCUMENT TYPE CODE") & String.Empty)
 
             dfd = New DirtyFieldData
             dfd.DataType = ConvertedDataType.String
@@ -226,16 +226,16 @@ Partial Public Class frmMain
                 rowCity = dtCities.NewRow()
 
 
-                rowCity("CityCode") = Trim(drSrc("CODE"))
-                rowCity("CityName") = Trim(drSrc("DESCRIPTION"))
+                rowCity("CityCode") = parentCode
+                rowCity("CityName") = Trim(drSrc("DESCRIPTION") & "")
 
                 dtCities.Rows.Add(rowCity)
             Else
                 rowSub = dtSubs.NewRow()
 
-                rowSub("CityCode") = Trim(drSrc("CODE"))
-                rowSub("SubCode") = Trim(drSrc("ADDITIONAL CODE"))
-                rowSub("SubName") = Trim(drSrc("DESCRIPTION"))
+                rowSub("CityCode") = parentCode
+                rowSub("SubCode") = subCodeAdditional
+                rowSub("SubName") = Trim(drSrc("DESCRIPTION") & "")
 
                 dtSubs.Rows.Add(rowSub)
 

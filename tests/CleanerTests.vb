@@ -45,8 +45,10 @@ Public Class CleanerTests
         Assert.Equal("NE4NW4, N2, LOT", legal.Legal)
         Assert.Contains("D9> legal part not in quarter notation, kept as is LOT", LogText())
 
-        OnFormThread(Sub() legal = LegalTextCleaner.Clean(Fields("Sec", "123")))
+        OnFormThread(Sub() legal = LegalTextCleaner.Clean(Fields("Sec", "123", "QtrQtr", "SW", "Qtr", "NE", "Legal", "N", "SurveyName", "Smith Survey")))
         Assert.Equal("12", legal.Sec)
+        Assert.Equal("SW4NE4, N2", legal.Legal)
+        Assert.Equal("Smith Survey", legal.SurveyName)
     End Sub
 
     <Fact>

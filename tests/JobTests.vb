@@ -54,22 +54,26 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub ImagesCyririoWYFilesEachPageUnderDepartmentAndDay()
+    Public Sub ImagesCyririoWYFilesEachPageOfADepartmentFolderUnderDepartmentAndDay()
         Dim db As String = NewDestination()
         Dim folder As String = NewFolder()
+        Dim dept As String = Path.Combine(folder, "Dept 1")
         Execute(db, "INSERT INTO Documents (DocNumber) VALUES ('D100')")
-        File.WriteAllText(Path.Combine(folder, "ImgInfo.000"),
+        Directory.CreateDirectory(dept)
+        File.WriteAllText(Path.Combine(dept, "ImgInfo.000"),
                           "1,2,D100,4,B1,6,P1,8,9,10,11,12,13,14,15,16,20030415,A1.TIF" & vbCrLf &
-                          "1,2,D100,4,B1,6,P2,8,9,10,11,12,13,14,15,16,20030415,A2.TIF" & vbCrLf)
-        File.WriteAllText(Path.Combine(folder, "A1.TIF"), "page 1")
-        File.WriteAllText(Path.Combine(folder, "A2.TIF"), "page 2")
+                          "1,2,D100,4,B1,6,P2,8,9,10,11,12,13,14,15,16,20030415,A2.TIF" & vbCrLf &
+                          "1,2,D100,4,B1,6,P3,8,9,10,11,12,13,14,15,16,,A3.TIF" & vbCrLf)
+        File.WriteAllText(Path.Combine(dept, "A1.TIF"), "page 1")
+        File.WriteAllText(Path.Combine(dept, "A2.TIF"), "page 2")
+        File.WriteAllText(Path.Combine(dept, "A3.TIF"), "page 3")
 
         Assert.Equal("Images Cyririo WY conversion finished.", RunConversion("Images Cyririo WY", folder, db, folder))
 
         Dim day As String = Path.Combine(Rows(db, "SELECT OptionValue FROM Options")(0), "Images", "Recorder", "2003", "Apr", "15")
         Assert.Equal("page 2", File.ReadAllText(Path.Combine(day, "D100-0002.tif")))
-        Assert.False(File.Exists(Path.Combine(folder, "A1.TIF")))
-        Assert.Equal({"1|Recorder\2003\Apr\15|D100-0001.tif|1", "1|Recorder\2003\Apr\15|D100-0002.tif|2"},
+        Assert.False(File.Exists(Path.Combine(dept, "A1.TIF")))
+        Assert.Equal({"1|Recorder\2003\Apr\15|D100-0001.tif|1", "1|Recorder\2003\Apr\15|D100-0002.tif|2", "1|Recorder\1900\Jan\01|D100-0003.tif|3"},
                      Rows(db, "SELECT DocID, RelativePath, FileName, PageNumber FROM Images ORDER BY PageNumber"))
     End Sub
 
@@ -79,6 +83,7 @@ Public Class JobTests
         Dim folder As String = NewFolder()
         Execute(db, "CREATE TABLE ConversionKey ([DocID] int, [DocumentID] varchar(50), [AttachmentID] varchar(50))")
         File.WriteAllText(Path.Combine(folder, "12345678003.TIF"), "page 3")
+        File.WriteAllText(Path.Combine(folder, "A.TIF"), "no number")
 
         Assert.Equal("Images conversion finished.", RunConversion("Images", "", db, folder))
 
@@ -91,6 +96,7 @@ Public Class JobTests
         Assert.Equal({"Created|1"}, Rows(db, "SELECT Title, ItemID FROM EventLog"))
         Assert.Equal({"1|Recorder\1900\Jan\01|12345678-0003.tif|3"}, Rows(db, "SELECT DocID, RelativePath, FileName, PageNumber FROM Images"))
         Assert.Contains("Document 12345678 added", LogText())
+        Assert.Contains("A.TIF file name holds no document number and page", LogText())
     End Sub
 
     <Fact>
@@ -104,7 +110,7 @@ Public Class JobTests
                              "CREATE TABLE " & source & ".DOCUMENTDATA (DOCUMENTID varchar(20), DOCUMENTDATA blob)",
                              "CREATE TABLE " & source & ".DOCUMENTDATA2 (DOCUMENTID varchar(20), DOCUMENTDATA blob)",
                              "INSERT INTO " & source & ".DOCUMENT VALUES ('1', 'Deed', 'application/idoc', 'docupro', 'nobody', '2008-05-29 10:15:00', '2008-05-30 11:00:00'), ('2', 'TN 1', 'application/idoc', 'docupro', 'docupro', '2008-05-29 10:15:00', '2008-05-29 10:15:00'), ('3', 'Plat', 'application/idoc', 'docupro', 'docupro', '2008-06-01 09:00:00', '2008-06-01 09:00:00')",
-                             "INSERT INTO " & source & ".DOCUMENTDATA VALUES ('1', 'idoc 1')",
+                             "INSERT INTO " & source & ".DOCUMENTDATA VALUES ('1', 'idoc 1'), ('3', NULL)",
                              "INSERT INTO " & source & ".DOCUMENTDATA2 VALUES ('3', 'idoc 3')"}
                 cmd.CommandText = statement
                 cmd.ExecuteNonQuery()

@@ -21,11 +21,11 @@ Public Class OleDbJobTests
         Dim db As String = NewDestination()
         Execute(db, "INSERT INTO Instruments (Name, Code) VALUES ('Deed', 'DD')")
         Dim source As String = NewSource("CREATE TABLE RC47FILES_RCINT ([DOCUMENT TYPE CODE] text, [DOCUMENT TYPE DESCRIPTION] text)",
-                                         "INSERT INTO RC47FILES_RCINT VALUES ('WD', 'Warranty Deed'), ('QC', 'Quit Claim Deed'), ('XX', NULL), ('D', 'Deed')")
+                                         "INSERT INTO RC47FILES_RCINT VALUES ('WD', 'Warranty Deed'), ('QC', 'Quit Claim Deed'), ('XX', NULL), ('D', 'Deed'), (NULL, 'Mortgage')")
 
         Assert.Equal("Instruments conversion finished.", RunConversion("Instruments", source, db))
 
-        Assert.Equal({"Deed|DD", "Warranty Deed|WD", "Quit Claim Deed|QC", "Deed (D)|D"}, Rows(db, "SELECT Name, Code FROM Instruments ORDER BY InstrumentID"))
+        Assert.Equal({"Deed|DD", "Warranty Deed|WD", "Quit Claim Deed|QC", "Deed (D)|D", "Mortgage|"}, Rows(db, "SELECT Name, Code FROM Instruments ORDER BY InstrumentID"))
     End Sub
 
     <Fact>
@@ -34,13 +34,13 @@ Public Class OleDbJobTests
         Dim source As String = NewSource("CREATE TABLE RC47FILES_ODTAD ([CODE] text, [ADDITIONAL CODE] text, [DESCRIPTION] text)",
                                          "CREATE TABLE RC47FILES_RCTAD ([CTY/TWP CODE] text, [CTY/TWP CODE ADDITIONAL] text, [CTY/TWP PLAT DESCRIPTION] text)",
                                          "CREATE TABLE RC47FILES_TRSTAD ([CTY/TWP CODE] text, [CTY/TWP CODE ADDITIONAL] text, [CTY/TWP PLAT DESCRIPTION] text)",
-                                         "INSERT INTO RC47FILES_ODTAD VALUES ('SW', NULL, 'Spiritwood'), ('MN', NULL, 'Minot')",
+                                         "INSERT INTO RC47FILES_ODTAD VALUES ('SW', NULL, 'Spiritwood'), ('MN', NULL, 'Minot'), ('ZZ', NULL, NULL)",
                                          "INSERT INTO RC47FILES_RCTAD VALUES ('SW', 'A', 'Lakeview')",
                                          "INSERT INTO RC47FILES_TRSTAD VALUES ('SW', 'A', 'Lakeview'), ('SW', 'B', 'Lakeview')")
 
         Assert.Equal("Cities and Subdivisions conversion finished.", RunConversion("Cities and Subdivisions", source, db))
 
-        Assert.Equal({"1|Minot|MN", "2|Spiritwood|SW"}, Rows(db, "SELECT CityID, CityName, CityCode FROM Cities ORDER BY CityID"))
+        Assert.Equal({"1|Minot|MN", "2|Spiritwood|SW", "3||ZZ"}, Rows(db, "SELECT CityID, CityName, CityCode FROM Cities ORDER BY CityID"))
         Assert.Equal({"2|A|Lakeview"}, Rows(db, "SELECT CityID, SubCode, SubdivisionName FROM Subdivisions"))
     End Sub
 
@@ -96,20 +96,22 @@ Public Class OleDbJobTests
     End Sub
 
     <Fact>
-    Public Sub LegalsStoresTheCleanedLegalsOfTheDocumentInSortOrderWithTheirPattern()
-        Dim db As String = DestinationWith("0X176043")
+    Public Sub LegalsStoresTheCleanedLegalsOfEachDocumentInSortOrderWithTheirPatternAndNotes()
+        Dim db As String = DestinationWith("0X176043", "0X1")
         Execute(db, "ALTER TABLE Cities ADD CityCode varchar(10)")
         Execute(db, "INSERT INTO Cities (CityName, CityCode) VALUES ('Spiritwood', 'SW')")
         Execute(db, "INSERT INTO Subdivisions (CityID, SubCode, SubdivisionName) VALUES (1, 'A', 'Lakeview')")
         Dim source As String = NewSource("CREATE TABLE RC47FILES_RCDTL ([DOCUMENT #] text, [SECTION] text, [TOWNSHIP] text, [RANGE] text, [LEGAL] text, [CTY/TWP] text, [CTY/TWP ADDITIONAL] text, [BLOCK] text, [LOT] text)",
                                          "CREATE TABLE RC47FILES_RCDSC ([DOCUMENT] text, [RECORD #] int, [LEGAL DESCRIPTION] text)",
-                                         "INSERT INTO RC47FILES_RCDTL VALUES ('0X176043', '5', '152', '70', 'NE', 'SW', 'A', '2', '1'), ('0X176043', '0', '152', '70', 'SW', 'SW', NULL, NULL, NULL), ('0X1', '6', '1', '1', 'NE', NULL, NULL, NULL, NULL)",
-                                         "INSERT INTO RC47FILES_RCDSC VALUES ('0X176043', 1, 'LOT 1')")
+                                         "INSERT INTO RC47FILES_RCDTL VALUES ('0X176043', '5', '152', '70', 'NE', 'SW', 'A', '2', '1'), ('0X176043', '0', '152', '70', 'SW', 'SW', NULL, NULL, NULL), ('0X1', '6', '1', '1', 'NE', NULL, NULL, NULL, NULL), ('0X2', '6', '1', '1', 'NE', NULL, NULL, NULL, NULL)",
+                                         "INSERT INTO RC47FILES_RCDSC VALUES ('0X1', 1, 'LOT 1'), ('0X176043', 1, 'LOT 2'), ('0X176043', 2, 'BLK 3')")
 
         Assert.Equal("Legals conversion finished.", RunConversion("Legals", source, db))
 
-        Assert.Equal({"1|1|1|1|2|05|152|70|NE4|4042322160", "1|2|1|0|||152|70|SW4|" & &HF0F0F0F00000000L},
-                     Rows(db, "SELECT DocID, Sort, CityID, SubdivisionID, Block, Sec, Twp, Rge, Legal, LegalCompare FROM Legals ORDER BY Sort"))
+        Assert.Equal({"2|1|0|0||06|1|1|NE4|4042322160|LOT 1", "1|1|1|1|2|05|152|70|NE4|4042322160|LOT 2" & Environment.NewLine & "BLK 3",
+                      "1|2|1|0|||152|70|SW4|" & &HF0F0F0F00000000L & "|LOT 2" & Environment.NewLine & "BLK 3"},
+                     Rows(db, "SELECT DocID, Sort, CityID, SubdivisionID, Block, Sec, Twp, Rge, Legal, LegalCompare, Notes FROM Legals ORDER BY Sort, DocID DESC"))
+        Assert.Contains("Document 0X2 not found for legal entry", LogText())
     End Sub
 
     <Fact>
