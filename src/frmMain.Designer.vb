@@ -32,7 +32,7 @@ Partial Class frmMain
         Me.cboDepartments = New System.Windows.Forms.ComboBox()
         Me.radCopy = New System.Windows.Forms.RadioButton()
         Me.radCopySkip = New System.Windows.Forms.RadioButton()
-        Me.RadioButton1 = New System.Windows.Forms.RadioButton()
+        Me.radMove = New System.Windows.Forms.RadioButton()
         Me.chkSearch = New System.Windows.Forms.CheckBox()
         Me.lstConversions = New System.Windows.Forms.ListBox()
         Me.btnConvert = New System.Windows.Forms.Button()
@@ -123,12 +123,12 @@ Partial Class frmMain
         Me.radCopySkip.Name = "radCopySkip"
         Me.radCopySkip.Text = "Copy, skip existing"
         '
-        'RadioButton1
+        'radMove
         '
-        Me.RadioButton1.Location = New System.Drawing.Point(360, 128)
-        Me.RadioButton1.Size = New System.Drawing.Size(70, 20)
-        Me.RadioButton1.Name = "RadioButton1"
-        Me.RadioButton1.Text = "Move"
+        Me.radMove.Location = New System.Drawing.Point(360, 128)
+        Me.radMove.Size = New System.Drawing.Size(70, 20)
+        Me.radMove.Name = "radMove"
+        Me.radMove.Text = "Move"
         '
         'chkSearch
         '
@@ -174,7 +174,7 @@ Partial Class frmMain
         Me.Controls.Add(Me.cboDepartments)
         Me.Controls.Add(Me.radCopy)
         Me.Controls.Add(Me.radCopySkip)
-        Me.Controls.Add(Me.RadioButton1)
+        Me.Controls.Add(Me.radMove)
         Me.Controls.Add(Me.chkSearch)
         Me.Controls.Add(Me.lstConversions)
         Me.Controls.Add(Me.btnConvert)
@@ -184,7 +184,7 @@ Partial Class frmMain
         AddHandler Me.txtDestDatabase.Leave, AddressOf Me.txtDestDatabase_Leave
         AddHandler Me.btnSrcFile.Click, AddressOf Me.btnSrcFile_Click
         AddHandler Me.btnImageBrowse.Click, AddressOf Me.btnImageBrowse_Click
-        AddHandler Me.RadioButton1.CheckedChanged, AddressOf Me.RadioButton1_CheckedChanged
+        AddHandler Me.radMove.CheckedChanged, AddressOf Me.radMove_CheckedChanged
         Me.ResumeLayout(False)
         Me.PerformLayout()
 
@@ -197,7 +197,7 @@ Partial Class frmMain
     Friend WithEvents lblDestDatabase As System.Windows.Forms.Label
     Friend WithEvents txtDestDatabase As System.Windows.Forms.TextBox
     Friend WithEvents lblDepartment As System.Windows.Forms.Label
-    Friend WithEvents RadioButton1 As System.Windows.Forms.RadioButton
+    Friend WithEvents radMove As System.Windows.Forms.RadioButton
     Friend WithEvents lstConversions As System.Windows.Forms.ListBox
     Friend WithEvents btnConvert As System.Windows.Forms.Button
     Friend WithEvents lblStatus As System.Windows.Forms.Label

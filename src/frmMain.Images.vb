@@ -9,7 +9,6 @@ Imports System.Data.OleDb
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
 
-    Private a As Date
 
     Friend WithEvents dlgFolder As System.Windows.Forms.FolderBrowserDialog
     Friend WithEvents chkSearch As System.Windows.Forms.CheckBox
@@ -35,19 +34,14 @@ Partial Public Class frmMain
         Dim docID As Integer
         Dim deptName As String
         Dim docNumber As String
-        Dim page As String
         Dim sql As String
         Dim basePath As String
-        Dim fn As String
-        Dim fi As IO.DirectoryInfo
+        Dim srcFolder As IO.DirectoryInfo
         Dim path As String
-        Dim newPath As String
         Dim newFile As String
-        Dim ordner As String
-        Dim docPath As String
+        Dim deptRelDir As String
         Dim intSearch As String
         Dim fi2 As System.IO.FileInfo
-        Dim url As String
         Dim strSearchPath As String
 
         cmdSrc.Connection = conSrc
@@ -89,12 +83,12 @@ Partial Public Class frmMain
                     strSearchPath = strSearchPath + "\"
                 End If
 
-                Dim folder1 As String = String.Empty
-                Dim folder2 As String = String.Empty
-                Dim md5 As String = String.Empty
+                Dim locationFolder As String = String.Empty
+                Dim docFolder As String = String.Empty
+                Dim revFolder As String = String.Empty
                 Dim sourceFileName As String = String.Empty
                 Dim pageNum As String = String.Empty
-                Dim temp As Integer = 0
+                Dim pageNumber As Integer = 0
 
                 If Not IsDBNull(dtrSrc("PageNo")) Then
                     pageNum = dtrSrc("PageNo").ToString
@@ -102,7 +96,7 @@ Partial Public Class frmMain
                     ' Val gives the numeric page stored with the image, and the padded text is
                     ' used in the file name. For example, PageNo 7 gives 7 and "0007". A null
                     ' PageNo leaves 0 and an empty suffix.
-                    temp = Val(pageNum & "")
+                    pageNumber = Val(pageNum & "")
 
                     pageNum = pageNum.PadLeft(4, "0")
                 End If
@@ -121,13 +115,13 @@ Partial Public Class frmMain
 
                 End If
 
-                folder1 = dtrSrc("StorageRevLocationSubID").ToString
-                folder1 = folder1.PadLeft(8, "0")
+                locationFolder = dtrSrc("StorageRevLocationSubID").ToString
+                locationFolder = locationFolder.PadLeft(8, "0")
 
-                folder2 = Trim(dtrSrc("DocGUID")) & ".FDD"
+                docFolder = Trim(dtrSrc("DocGUID")) & ".FDD"
 
-                md5 = dtrSrc("StorageRev").ToString
-                md5 = md5.PadLeft(8, "0") & ".REV"
+                revFolder = dtrSrc("StorageRev").ToString
+                revFolder = revFolder.PadLeft(8, "0") & ".REV"
 
                 ' Rows without a document number keep docID 0 and end in the not-found log below.
                 If Not String.IsNullOrEmpty(docNumber) Then
@@ -138,7 +132,7 @@ Partial Public Class frmMain
 
                     docID = 0
 
-                    ordner = deptName & "\Exceptions"
+                    deptRelDir = deptName & "\Exceptions"
 
                     WriteLogEntry("No Document number accompanying SourceFileName " & dtrSrc("SourceFileName") & " PageNo " & dtrSrc("PageNo"))
 
@@ -147,7 +141,7 @@ Partial Public Class frmMain
                 ' The source path is built from the revision's storage fields. For example, sub ID
                 ' 42 and revision 3 give "<root>\00000042\<DocGUID>.FDD\00000003.REV\Files\".
                 ' PadLeft never shortens longer values.
-                strSearchPath = strSearchPath & folder1 & "\" & folder2 & "\" & md5 & "\Files\"
+                strSearchPath = strSearchPath & locationFolder & "\" & docFolder & "\" & revFolder & "\Files\"
 
                 If docID > 0 Then
 
@@ -158,17 +152,17 @@ Partial Public Class frmMain
                     ' In a .NET format string "\\" is a literal backslash, so a record date of 5
                     ' March 2009 gives "Dept\2009\Mar\05". The month abbreviation follows the
                     ' current culture.
-                    ordner = deptName & "\" & Format(recordDate, "yyyy\\MMM\\dd")
+                    deptRelDir = deptName & "\" & Format(recordDate, "yyyy\\MMM\\dd")
 
-                    path = basePath + ordner
+                    path = basePath + deptRelDir
 
-                    fi = New IO.DirectoryInfo(strSearchPath)
+                    srcFolder = New IO.DirectoryInfo(strSearchPath)
 
                     UpdateStatus("Converting images for doc " & docNumber, False)
 
-                    If fi.Exists Then
+                    If srcFolder.Exists Then
 
-                        For Each fi2 In fi.GetFiles("*.TIF", SearchOption.TopDirectoryOnly)
+                        For Each fi2 In srcFolder.GetFiles("*.TIF", SearchOption.TopDirectoryOnly)
 
                             ' Make sure that the destination directory exists
                             If Not Directory.Exists(path) Then
@@ -229,9 +223,9 @@ Partial Public Class frmMain
 
                                     Dim i As New ConversionStorage.Domain.Image
                                     i.DocID = docID
-                                    i.RelativePath = ordner
+                                    i.RelativePath = deptRelDir
                                     i.FileName = newFile
-                                    i.PageNumber = temp
+                                    i.PageNumber = pageNumber
 
                                     DataController.Images.StoreImage(i)
 
@@ -331,10 +325,10 @@ Partial Public Class frmMain
             End If
             Dim docNumber As String = sourceFileName.Substring(0, 8)
 
-            Dim part_2 As Integer = GetKeyId(conDest, docNumber)
-            Dim part_3 As String = sourceFileName.Substring(8, 3)
+            Dim docID As Integer = GetKeyId(conDest, docNumber)
+            Dim pageText As String = sourceFileName.Substring(8, 3)
             ' Val gives 0 for non-numeric characters.
-            Dim pageNumber As Integer = Val(part_3 & "")
+            Dim pageNumber As Integer = Val(pageText & "")
 
             Dim deptName As String = String.Empty
 
@@ -343,21 +337,21 @@ Partial Public Class frmMain
 
             ' 0 means no key exists for this document number, so a document, its key, an event
             ' entry and a primary CONV instrument are created.
-            If part_2 = 0 Then
+            If docID = 0 Then
 
-                Dim tempInt As Integer
-                Dim tempDate As Date
+                Dim deptID As Integer
+                Dim newRecordDate As Date
                 Dim legend As String = "CONVERTED"
                 Dim legendCode As String = "CONV"
                 Dim instID As Integer = 0
 
                     ' New documents get a 1 Jan 1900 record date, so their pages are filed under
                     ' "Dept\1900\Jan\01".
-                    tempDate = DateValue("1/1/1900")
-                    tempInt = GetDepartmentID(conDest, deptName)
+                    newRecordDate = DateValue("1/1/1900")
+                    deptID = GetDepartmentID(conDest, deptName)
 
                     sql = "INSERT INTO Documents ( DocNumber, DepartmentID, RecordDateTime, CreateDateTime) " & _
-                        "VALUES ('" & SqlSafe(docNumber) & "', " & tempInt & ", '" & tempDate & "', '" & Now.ToShortDateString & " " & Now.ToLongTimeString & "')"
+                        "VALUES ('" & SqlSafe(docNumber) & "', " & deptID & ", '" & newRecordDate & "', '" & Now.ToShortDateString & " " & Now.ToLongTimeString & "')"
                     cmdDest.CommandText = sql
                     Try
 
@@ -374,11 +368,11 @@ Partial Public Class frmMain
                     sql = "SELECT IDENT_CURRENT('Documents')"
 
                     cmdDest.CommandText = sql
-                    part_2 = cmdDest.ExecuteScalar
+                    docID = cmdDest.ExecuteScalar
 
                     ' Links the new DocID to the document number taken from the file name.
                     sql = "INSERT INTO ConversionKey ([DocID], [DocumentID], [AttachmentID]) " & _
-                                "VALUES (" & part_2 & ", '" & SqlSafe(docNumber) & "', 'Added for images')"
+                                "VALUES (" & docID & ", '" & SqlSafe(docNumber) & "', 'Added for images')"
 
                     cmdDest.CommandText = sql
                     cmdDest.ExecuteNonQuery()
@@ -400,13 +394,13 @@ Partial Public Class frmMain
                     End If
 
                     sql = "INSERT INTO EventLog ([Title], [UserID], [EventDateTime], [Details], [ItemType], [ItemID], [Workstation]) " & _
-                        "VALUES ('Created', " & 1 & ", '" & Now.ToLongTimeString & " " & Now.ToShortDateString & "', 'Document was converted into Document Pro.', " & 2 & ", " & part_2 & ", '" & GetMachineName() & "')"
+                        "VALUES ('Created', " & 1 & ", '" & Now.ToLongTimeString & " " & Now.ToShortDateString & "', 'Document was converted into Document Pro.', " & Domain.ItemTypeEnum.Document & ", " & docID & ", '" & GetMachineName() & "')"
 
                     cmdDest.CommandText = sql
                     cmdDest.ExecuteNonQuery()
 
                     sql = "INSERT INTO DocInstruments ([DocID], [InstrumentID], [Book], [Page], [IsPrimary]) " & _
-                        "VALUES (" & part_2 & ", " & instID & ", '" & String.Empty & "', '" & String.Empty & "', " & 1 & ")"
+                        "VALUES (" & docID & ", " & instID & ", '" & String.Empty & "', '" & String.Empty & "', " & 1 & ")"
                     cmdDest.CommandText = sql
                     cmdDest.ExecuteNonQuery()
 
@@ -416,10 +410,9 @@ Partial Public Class frmMain
 
             ' CDate throws on a value it cannot convert, and nothing here catches it, so the run
             ' stops.
-            Dim strRecordDate As Date = CDate(GetRecordDate(conDest, part_2))
-            Dim destPath As String = deptName & "\" & Format(strRecordDate, "yyyy\\MMM\\dd")
+            Dim recordDate As Date = CDate(GetRecordDate(conDest, docID))
+            Dim destPath As String = deptName & "\" & Format(recordDate, "yyyy\\MMM\\dd")
             Dim path As String = basePath + destPath
-            Dim newPath As String
             Dim newFile As String
 
             newFile = docNumber & "-" & pageNumber.ToString.PadLeft(4, "0") & ".tif"
@@ -469,13 +462,13 @@ Partial Public Class frmMain
                 WriteLogEntry(docNumber & "> File not found: " & fi2.FullName)
             End If
 
-            If part_2 > 0 Then
+            If docID > 0 Then
 
                 Dim imageID As Integer = 0
 
                 ' A document already holding this page number gets no second image row, so a rerun
                 ' does not duplicate pages.
-                sql = "SELECT ImageID FROM Images where DocID = " & part_2 & " AND PageNumber = " & pageNumber
+                sql = "SELECT ImageID FROM Images where DocID = " & docID & " AND PageNumber = " & pageNumber
 
                 cmdDest.CommandText = sql
                 ' When no row is found, ExecuteScalar gives Nothing, which becomes "" and then 0.
@@ -485,7 +478,7 @@ Partial Public Class frmMain
                     Try
 
                         Dim i As New ConversionStorage.Domain.Image
-                        i.DocID = part_2
+                        i.DocID = docID
                         i.RelativePath = destPath
                         i.FileName = newFile
                         i.PageNumber = pageNumber
@@ -529,7 +522,7 @@ Partial Public Class frmMain
 
     End Sub
 
-    Private Sub RadioButton1_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub radMove_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
 
     End Sub
 

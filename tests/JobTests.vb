@@ -134,7 +134,7 @@ Public Class JobTests
         Try
             OnFormThread(Sub() Form.radCopySkip.Checked = True)
             RunConversion("Images", "", db, skipFolder)
-            OnFormThread(Sub() Form.RadioButton1.Checked = True)
+            OnFormThread(Sub() Form.radMove.Checked = True)
             RunConversion("Images", "", db, moveFolder)
         Finally
             OnFormThread(Sub() Form.radCopy.Checked = True)
