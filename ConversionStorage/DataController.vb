@@ -8,13 +8,13 @@ Public Class DataController
     Public Shared Property ConnectionString As String
 
     Public Shared ReadOnly Property Instruments As New InstrumentStore
-    Public Shared ReadOnly Property receipt As New ReceiptStore
+    Public Shared ReadOnly Property Receipts As New ReceiptStore
     Public Shared ReadOnly Property Documents As New DocumentStore
     Public Shared ReadOnly Property EventLogProvider As New EventLogStore
     Public Shared ReadOnly Property DocumentInstruments As New DocumentInstrumentStore
-    Public Shared ReadOnly Property receiptitem As New ReceiptItemStore
-    Public Shared ReadOnly Property transaction As New TransactionStore
-    Public Shared ReadOnly Property legals As New LegalStore
+    Public Shared ReadOnly Property ReceiptItems As New ReceiptItemStore
+    Public Shared ReadOnly Property Transactions As New TransactionStore
+    Public Shared ReadOnly Property Legals As New LegalStore
     Public Shared ReadOnly Property Parties As New PartyStore
     Public Shared ReadOnly Property MarriageLicense As New MarriageLicenseStore
     Public Shared ReadOnly Property MarriageParty As New MarriagePartyStore

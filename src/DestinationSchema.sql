@@ -93,7 +93,7 @@ CREATE TABLE Receipts (
     ReceiptNumber varchar(50),
     ReceiptDateTime datetime,
     Memo varchar(4000),
-    CustomeriD int,
+    CustomerID int,
     CustomerName varchar(50),
     Amount decimal(18,2)
 );

@@ -47,9 +47,9 @@ Partial Public Class frmMain
             cmdDest.ExecuteNonQuery()
         End If
 
-        Dim strInstName As String = cboDepartments.Text
+        Dim strDeptName As String = cboDepartments.Text
 
-        Dim intInstCode As Integer = 1
+        Dim intDeptID As Integer = 1
 
         strSQL = "SELECT * FROM RC47FILES_RCHDR"
 
@@ -74,10 +74,6 @@ Partial Public Class frmMain
             hdFieldName = "DOCUMENT #"
             strDocNumber = String.Empty
             If IsDBNull(drSrc.Item(hdFieldName)) = False Then
-                strDocNumber = Trim(drSrc.Item(hdFieldName))
-            End If
-
-            If Not IsDBNull(drSrc.Item(hdFieldName)) Then
                 strDocNumber = Trim(drSrc.Item(hdFieldName))
             End If
 
@@ -357,13 +353,13 @@ Partial Public Class frmMain
 
             Dim hdCon As String = "HDTXLN"
             Dim strCon As String = String.Empty
-            Dim intCon As Decimal = 0
+            Dim decConsideration As Decimal = 0
             If String.IsNullOrEmpty(hdCon) = False Then
                 If Not IsDBNull(drSrc.Item(hdCon)) Then
                     strCon = Trim(drSrc.Item(hdCon))
                     ' Val reads only the leading numeric part of the text and gives 0 when there
                     ' is none. A blank or non-numeric consideration therefore becomes 0.
-                    intCon = Val(strCon & String.Empty)
+                    decConsideration = Val(strCon & String.Empty)
                 End If
             End If
 
@@ -371,7 +367,7 @@ Partial Public Class frmMain
             With dfdInst
                 .DataType = ConvertedDataType.Numeric
                 .FieldName = "Consideration"
-                .SingleValue = intCon
+                .SingleValue = decConsideration
             End With
             listDFD.Add(dfdInst)
 
@@ -447,19 +443,19 @@ Partial Public Class frmMain
 
             UpdateStatus("Converting doc " & strDocNumber, False)
 
-            Dim intReceipt As Decimal = 0
+            Dim decReceiptAmount As Decimal = 0
 
             If Not IsDBNull(drSrc.Item("HDDUE")) Then
 
                 ' A null, zero or non-numeric HDDUE leaves the fee at 0, which skips the receipt,
                 ' receipt item and transactions for this record.
-                intReceipt = Val(drSrc.Item("HDDUE") & "")
+                decReceiptAmount = Val(drSrc.Item("HDDUE") & "")
 
             End If
 
             Dim intReceiptID As Integer = 0
             Dim strReceiptNumber As String = String.Empty
-            If intReceipt > 0 Then
+            If decReceiptAmount > 0 Then
                 'here we just check if the $$ filed has anything in it and we post only if something
                 'if not we skip posting altogether
                 Dim intNextRec As Integer = GetReceiptCount(conDest) + 1
@@ -474,11 +470,11 @@ Partial Public Class frmMain
                     .ReceiptNumber = strReceiptNumber
                     .ReceiptDateTime = clsDoc.RecordDateTime
                     .Memo = String.Empty
-                    .CustomeriD = 0
+                    .CustomerID = 0
                     .CustomerName = String.Empty
-                    .Amount = intReceipt
+                    .Amount = decReceiptAmount
                 End With
-                DataController.receipt.StoreReceipt(rcpt)
+                DataController.Receipts.StoreReceipt(rcpt)
 
                 ' The new receipt's ID is read back as the table's latest identity value. This
                 ' must run right after StoreReceipt and before anything else inserts into
@@ -506,10 +502,10 @@ Partial Public Class frmMain
             With doc
                 .DocNum = clsDoc.DocNumber
                 .DocDate = clsDoc.DocDate
-                .RecDateTime = CType(clsDoc.RecordDateTime, DateTime)
+                .RecDateTime = clsDoc.RecordDateTime
                 ' Every converted document gets department ID 1, whatever department is selected.
-                .DeptID = intInstCode
-                .Consideration = intCon
+                .DeptID = intDeptID
+                .Consideration = decConsideration
                 .Notes = String.Empty
                 .CreatorID = clsDoc.UserID
                 .DateCreated = dtNow
@@ -648,7 +644,7 @@ Partial Public Class frmMain
             DataController.DocumentInstruments.StoreDocumentInstrument(DI)
 
             'post to receipt instead (only if there is a value in the DF field)
-            If intReceipt > 0 Then
+            If decReceiptAmount > 0 Then
                 'here we dont post unless we have something in the $$ msater field
 
                 Dim receiptItem As ReceiptItem
@@ -659,13 +655,13 @@ Partial Public Class frmMain
                     .ReceiptID = intReceiptID
                     .DocID = intDocID
                     .InstrumentID = intInstID
-                    .ChargeTotal = intReceipt
+                    .ChargeTotal = decReceiptAmount
                 End With
 
                 listRcptItem = New List(Of ReceiptItem)
                 listRcptItem.Add(receiptItem)
 
-                DataController.receiptitem.StoreReceiptItems(listRcptItem)
+                DataController.ReceiptItems.StoreReceiptItems(listRcptItem)
 
                 ' The receipt item's ID is read back the same way, right after StoreReceiptItems.
                 ' Both transactions reference it.
@@ -683,7 +679,7 @@ Partial Public Class frmMain
                     .ReceiptItemID = intReceiptItemID
                     .DocID = intDocID
                     .AccountID = 1
-                    .Amount = intReceipt * -1
+                    .Amount = decReceiptAmount * -1
                     .PaymentType = "Charge"
                 End With
                 ltransaction.Add(t1)
@@ -694,12 +690,12 @@ Partial Public Class frmMain
                     .ReceiptItemID = intReceiptItemID
                     .DocID = intDocID
                     .AccountID = 0
-                    .Amount = intReceipt
+                    .Amount = decReceiptAmount
                     .PaymentType = "Cash"
                 End With
                 ltransaction.Add(t2)
 
-                DataController.transaction.StoreTransactions(ltransaction)
+                DataController.Transactions.StoreTransactions(ltransaction)
 
             End If
 

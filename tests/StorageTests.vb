@@ -49,7 +49,7 @@ Public Class StorageTests
 
         DataController.Documents.StoreDocument(New Document With {.DocNum = "D1", .DeptID = 1, .RecDateTime = #4/15/2003#, .DateCreated = #5/1/2020#, .DateModified = #5/1/2020#, .Consideration = 12.5D, .ReturnTo = "Bank"})
         DataController.Documents.StoreDocument(New Document With {.DocNum = "D2", .DeptID = 1, .RecDateTime = #4/15/2003#, .DateCreated = #5/1/2020#, .DateModified = #5/1/2020#})
-        DataController.legals.StoreLegal(New Legal With {.DocID = 2, .LegalSort = 3, .Legal = "NE4", .LegalCompare = &HF0F0F0F0L})
+        DataController.Legals.StoreLegal(New Legal With {.DocID = 2, .LegalSort = 3, .Legal = "NE4", .LegalCompare = &HF0F0F0F0L})
         DataController.EventLogProvider.StoreEventLogs(New List(Of EventLog) From {
             New EventLog With {.Title = "Converted", .ItemType = ItemTypeEnum.Document, .ItemID = 2, .EventDateTime = #5/1/2020#, .WorkStation = "PC1"},
             New EventLog With {.Title = "Created", .ItemType = ItemTypeEnum.Document, .ItemID = 2, .EventDateTime = #5/1/2020#}})

@@ -7,7 +7,7 @@ Namespace Domain
         Public Property ReceiptNumber As String
         Public Property ReceiptDateTime As Date
         Public Property Memo As String
-        Public Property CustomeriD As Integer
+        Public Property CustomerID As Integer
         Public Property CustomerName As String
         Public Property Amount As Decimal
     End Class
