@@ -29,7 +29,6 @@ Partial Public Class frmMain
     ''' </summary>
     Sub ConvertOracleDocs(ByVal conSrc As DbConnection, ByVal conDest As SqlConnection)
         Dim strSQL As String
-        Dim strConnectionString As String
         Dim cmdSrc As OdbcCommand
         Dim cmdDoc As OdbcCommand
         Dim cmdDest As SqlCommand
@@ -51,16 +50,12 @@ Partial Public Class frmMain
         Dim strModBy As String
         Dim strNotes As String = String.Empty
         Dim strResourcePath As String = String.Empty
-        Dim intDataCoverageID As New Integer
 
         Dim drDoc As OdbcDataReader
 
         Dim strDocID As String
-        Dim strMsg As String
-        Dim strWhereClause As String
 
         '5/29/08 - This is needed to support running the image conversion multiple times and skipping already-converted docs.
-        Dim strOrderBy As String
         Dim LastSuccessfulImageDocumentID As String = String.Empty
         Dim strDocumentIDClause As String = String.Empty
         Dim intPageNumber As Integer = 1
@@ -77,8 +72,7 @@ Partial Public Class frmMain
         Dim intNextPageNumber As Integer = 0
 
         cmdDoc.Connection = conSrc
-        strConnectionString = conDest.ConnectionString
-        conNew.ConnectionString = strConnectionString
+        conNew.ConnectionString = conDest.ConnectionString
         conNew.Open()
         cmdDocData.Connection = conNew
         cmdSrc.Connection = conSrc
@@ -141,8 +135,6 @@ Partial Public Class frmMain
             datModDate = CDate(DateValue(drDoc("MODIFICATIONDATE")) & " " & TimeValue(drDoc("MODIFICATIONDATE")))
 
 
-            Dim strDocumentData As String
-            Dim intIDocData As Integer
             Dim strDataTable As String = String.Empty
             Dim claImageData As Byte()
 
@@ -165,7 +157,6 @@ Partial Public Class frmMain
 
             claIdoc = TryCast(cmdSrc.ExecuteScalar, Byte())
 
-            Dim strIdocNotes As String
 
             Dim datStartPeriod As String = Now.ToShortDateString
             Dim datEndPeriod As String = Now.ToShortDateString
@@ -297,10 +288,8 @@ Partial Public Class frmMain
         Dim drLegals As OleDbDataReader
 
 
-        Dim drDetail As DataRow
-        Dim intCount As Integer
-        Dim strDeptNum As String
-        Dim intDeptNum As Integer
+        Dim strDeptName As String
+        Dim intDeptID As Integer
         cmdSrc.Connection = conSrc
         cmdDetail.Connection = conSrc
         cmdDest.Connection = conDest
@@ -309,8 +298,8 @@ Partial Public Class frmMain
         ' The warning flag is cleared at the start of every run.
         mWarning = False
 
-        strDeptNum = Me.cboDepartments.Text
-        intDeptNum = 1
+        strDeptName = Me.cboDepartments.Text
+        intDeptID = 1
 
         strSQL = "SELECT * " & _
             "FROM RC47FILES_RCDTL_Spiritwood " & _
@@ -337,7 +326,6 @@ Partial Public Class frmMain
             Dim intCityID As Integer
             Dim strSub As String
             Dim intSubID As Integer
-            Dim strSectionLegal As String
 
 
             strDocNo = ""
@@ -412,11 +400,9 @@ Partial Public Class frmMain
         Dim daLegals As New OleDbDataAdapter
         Dim dtLegals As New DataTable
         Dim drLegals As OleDbDataReader
-        Dim dtLegalDetail As DataTable
-        Dim drDetail As DataRow
         Dim intCount As Integer
-        Dim strDeptNum As String
-        Dim intDeptNum As Integer
+        Dim strDeptName As String
+        Dim intDeptID As Integer
         Dim strDocNo As String
         Dim strPrevDoc As String
         Dim intDocID As Integer
@@ -427,8 +413,8 @@ Partial Public Class frmMain
 
         mWarning = False
 
-        strDeptNum = Me.cboDepartments.Text
-        intDeptNum = 1
+        strDeptName = Me.cboDepartments.Text
+        intDeptID = 1
         ' DISTINCT merges source rows that are identical in every listed column, so exact
         ' duplicates produce one legal, not several.
         strSQL = "SELECT DISTINCT [DOCUMENT #], [SECTION], [TOWNSHIP], " & _
@@ -460,7 +446,6 @@ Partial Public Class frmMain
             Dim strField As String
             Dim strNotes As String
             Dim strSubdivision As String
-            Dim dtLegalNotes As DataTable
 
             Dim listValues As New List(Of DirtyFieldData)
 
@@ -468,10 +453,8 @@ Partial Public Class frmMain
             Dim resultValues As CleanedUpLegal
             Dim legalValue As DirtyFieldData
 
-            Dim legalSortValue As Integer
 
             'Process the short descriptions and legals for this document
-            Dim intLegalID As Integer
             ' intSort is declared inside the loop with no initializer, so Visual Basic keeps its
             ' value from the previous pass. That is what lets the counter climb across rows of the
             ' same document instead of restarting every row.
@@ -776,7 +759,7 @@ Partial Public Class frmMain
             ' counter has already advanced either way.
             If intDocID > 0 Then
                 Try
-                    legals.StoreLegal(toInsert)
+                    Legals.StoreLegal(toInsert)
                 Catch ex As Exception
                     WriteLogEntry(strDocNo & "> exception occurred writing legal record: " & ex.Message)
                 Finally
@@ -808,7 +791,6 @@ Partial Public Class frmMain
         daLegals.Fill(dtLegals)
         drLegals = cmdDetail.ExecuteReader()
 
-        Dim strText As String
         Dim intDoc As Integer
         strPrevDoc = String.Empty
         While drLegals.Read
