@@ -25,7 +25,7 @@ Partial Public Class frmMain
         Dim dt As New DataTable
         Dim sSQL As String
         Dim i As Integer, k As Integer
-        Dim j As String
+        Dim prevDocument As String
         Dim recCount As Integer
         Dim parties As New List(Of ConversionStorage.Domain.Party)
         Dim p As ConversionStorage.Domain.Party
@@ -68,8 +68,8 @@ Partial Public Class frmMain
 
             ' The query's ORDER BY [DOCUMENT #] keeps each document's rows together, so numbering
             ' restarts when the document changes. For rows A, A, B the sort orders are 1, 2, 1. On
-            ' the first row j is Nothing, which VB compares as an empty string.
-            If vDocument <> j Then
+            ' the first row prevDocument is Nothing, which VB compares as an empty string.
+            If vDocument <> prevDocument Then
                 i = 0
             End If
 
@@ -103,7 +103,7 @@ Partial Public Class frmMain
                 WriteLogEntry("Document " & vDocument & " not found for grantor " & p.PartyName)
             End If
 
-            j = vDocument
+            prevDocument = vDocument
         End While
 
         ' The reader is closed before cmd runs again on the same source connection.
@@ -116,7 +116,7 @@ Partial Public Class frmMain
         drData = cmd.ExecuteReader
         ' Reset so the first grantee document starts at 1, even if its number matches the last
         ' grantor document.
-        j = String.Empty
+        prevDocument = String.Empty
 
         While drData.Read
             Dim dirtyFields As New List(Of DirtyFieldData)
@@ -143,7 +143,7 @@ Partial Public Class frmMain
 
             dirtyFields.Add(New DirtyFieldData() With {.DataType = ConvertedDataType.String, .FieldName = "PartyName", .SingleValue = vGrantee})
 
-            If vDocument <> j Then
+            If vDocument <> prevDocument Then
                 k = 0
             End If
 
@@ -169,7 +169,7 @@ Partial Public Class frmMain
                 WriteLogEntry("Document " & vDocument & " not found for grantee " & p.PartyName)
             End If
 
-            j = vDocument
+            prevDocument = vDocument
         End While
 
         drData.Close()
