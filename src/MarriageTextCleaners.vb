@@ -162,7 +162,7 @@ Public Class MarriagePartyTextCleaner
                     cleanedUpParty.HasFelonyConviction = (dirtyField.SingleValue = "Y")
 
                 Case "FelonyLocation"
-                    cleanedUpParty.FelonlyLocation = dirtyField.SingleValue
+                    cleanedUpParty.FelonyLocation = dirtyField.SingleValue
 
                 Case "Type"
                     Dim partytype As Integer = dirtyField.SingleValue
@@ -218,7 +218,6 @@ Public Class CleanedUpMarriageParty
     Public Property AltFirstName As String = String.Empty
     Public Property AltMiddleName As String = String.Empty
     Public Property HasFelonyConviction As Boolean
-    ' Spelled as ConvertMarriageLicenses reads it.
-    Public Property FelonlyLocation As String = String.Empty
+    Public Property FelonyLocation As String = String.Empty
     Public Property PartyType As Integer
 End Class

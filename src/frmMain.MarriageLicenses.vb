@@ -106,22 +106,8 @@ Partial Public Class frmMain
             drecv.SingleValue = app_date
             dfd_recv.Add(drecv)
 
-            ' The source EffectDate column is sent as MarriageDate and IssueDate as IssueDate. The
-            ' FieldName decides where a value lands, not the name of the local variable.
+            ' The source EffectDate column is sent as MarriageDate and IssueDate as IssueDate.
             dmarr = "EffectDate"
-            Dim issue_date As String = String.Empty
-            If Not String.IsNullOrEmpty(dmarr) Then
-                If Not IsDBNull(drSrc.Item(dmarr)) Then
-                    issue_date = Trim(drSrc.Item(dmarr))
-                End If
-            End If
-            drecv = New DirtyFieldData
-            drecv.DataType = ConvertedDataType.Date
-            drecv.FieldName = "MarriageDate"
-            drecv.SingleValue = issue_date
-            dfd_recv.Add(drecv)
-
-            dmarr = "IssueDate"
             Dim effect_date As String = String.Empty
             If Not String.IsNullOrEmpty(dmarr) Then
                 If Not IsDBNull(drSrc.Item(dmarr)) Then
@@ -130,8 +116,21 @@ Partial Public Class frmMain
             End If
             drecv = New DirtyFieldData
             drecv.DataType = ConvertedDataType.Date
-            drecv.FieldName = "IssueDate"
+            drecv.FieldName = "MarriageDate"
             drecv.SingleValue = effect_date
+            dfd_recv.Add(drecv)
+
+            dmarr = "IssueDate"
+            Dim issue_date As String = String.Empty
+            If Not String.IsNullOrEmpty(dmarr) Then
+                If Not IsDBNull(drSrc.Item(dmarr)) Then
+                    issue_date = Trim(drSrc.Item(dmarr))
+                End If
+            End If
+            drecv = New DirtyFieldData
+            drecv.DataType = ConvertedDataType.Date
+            drecv.FieldName = "IssueDate"
+            drecv.SingleValue = issue_date
             dfd_recv.Add(drecv)
 
             dmarr = "recorded_date"
@@ -606,7 +605,7 @@ Partial Public Class frmMain
                 .AltFirstName = cleanedupParty.AltFirstName
                 .AltMiddleName = cleanedupParty.AltMiddleName
                 .AltLastName = cleanedupParty.AltLastName
-                .FelonyLocation = cleanedupParty.FelonlyLocation
+                .FelonyLocation = cleanedupParty.FelonyLocation
                 .HasFelonyConviction = cleanedupParty.HasFelonyConviction
             End With
 
@@ -974,7 +973,7 @@ Partial Public Class frmMain
                 .AltFirstName = cleanedupParty2.AltFirstName
                 .AltMiddleName = cleanedupParty2.AltMiddleName
                 .AltLastName = cleanedupParty2.AltLastName
-                .FelonyLocation = cleanedupParty2.FelonlyLocation
+                .FelonyLocation = cleanedupParty2.FelonyLocation
                 .HasFelonyConviction = cleanedupParty2.HasFelonyConviction
             End With
 

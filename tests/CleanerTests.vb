@@ -100,7 +100,7 @@ Public Class CleanerTests
         Assert.Equal(#5/1/1999#, party.DateEnded.Value)
         Assert.Equal("Death", party.PreviousEndReason)
         Assert.True(party.HasFelonyConviction)
-        Assert.Equal("Cass", party.FelonlyLocation)
+        Assert.Equal("Cass", party.FelonyLocation)
         Assert.Equal(1, party.PartyType)
     End Sub
 
