@@ -200,9 +200,9 @@ Partial Public Class frmMain
             If Not IsDBNull(drSrc("CROSS REFERENCE")) Then oldDocID = Trim(drSrc("CROSS REFERENCE"))
             If Not IsDBNull(drSrc("CROSS REFERENCE #")) Then oldRelatedDocID = Trim(drSrc("CROSS REFERENCE #"))
 
-            docID = CType(GetDocID(conDest, oldDocID) & "", Integer)
+            docID = GetDocID(conDest, oldDocID)
 
-            relatedDocID = CType(GetDocID(conDest, oldRelatedDocID) & "", Integer)
+            relatedDocID = GetDocID(conDest, oldRelatedDocID)
             ' When the related document is found, only its ID is stored and RelatedDocNumber stays
             ' empty; when it is not found, RelatedDocID is 0 and the old number is kept as text
             ' instead.
@@ -238,7 +238,7 @@ Partial Public Class frmMain
         Dim cmdSrc As New OleDbCommand, cmdDestLookup As New OleDbCommand, cmdDest As New SqlCommand
         Dim sqlSrc As String, sqlDest As String
         Dim drSrc As OleDbDataReader 'in Drasarex
-        Dim docID As String, parcel As String, newDocID As Integer
+        Dim docNumber As String, parcel As String, docID As Integer
 
         Dim da As New OleDbDataAdapter, dt As New DataTable
 
@@ -255,27 +255,27 @@ Partial Public Class frmMain
         Do While drSrc.Read
 
             'Initialization
-            docID = String.Empty
+            docNumber = String.Empty
             parcel = String.Empty
 
-            If Not IsDBNull(drSrc("DOCUMENT #")) Then docID = Trim(drSrc("DOCUMENT #"))
+            If Not IsDBNull(drSrc("DOCUMENT #")) Then docNumber = Trim(drSrc("DOCUMENT #"))
             If Not IsDBNull(drSrc("PARCEL #")) Then parcel = Trim(drSrc("PARCEL #"))
 
-            newDocID = GetKeyId(conDest, docID)
+            docID = GetKeyId(conDest, docNumber)
 
-            UpdateStatus("Converting assessor numbers for doc " & docID, False)
+            UpdateStatus("Converting assessor numbers for doc " & docNumber, False)
 
             ' Val gives 0 for an empty, all-zero or non-numeric-leading parcel, so such rows are
             ' skipped without a log entry; "12A" gives 12 and is kept.
             If Val(parcel + "") <> 0 Then
                 ' Parcels whose document is not found are logged, not inserted.
-                If newDocID > 0 Then
-                    sqlDest = "INSERT INTO AssessorNumbers (DocID, AssessorNumber, FromReceipt) VALUES (" & newDocID & ", '" & _
+                If docID > 0 Then
+                    sqlDest = "INSERT INTO AssessorNumbers (DocID, AssessorNumber, FromReceipt) VALUES (" & docID & ", '" & _
                         SqlSafe(parcel) + "', " & 0 & ")"
                     cmdDest.CommandText = sqlDest
                     cmdDest.ExecuteNonQuery()
                 Else
-                    WriteLogEntry("DocNumber " & docID & " no document found for parcel " & parcel & ".")
+                    WriteLogEntry("DocNumber " & docNumber & " no document found for parcel " & parcel & ".")
                 End If
             End If
 
