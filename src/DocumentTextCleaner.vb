@@ -141,13 +141,13 @@ Public Class DirtyFieldData
 
     Public Property DataType() As ConvertedDataType
         Get
-            Return _datatType
+            Return _dataType
         End Get
         Set(value As ConvertedDataType)
-            _datatType = value
+            _dataType = value
         End Set
     End Property
-    Private _datatType As ConvertedDataType
+    Private _dataType As ConvertedDataType
 
 
     Public Property SingleValue() As String
@@ -215,7 +215,6 @@ Public Class DocumentTextCleaner
                 Case "DocNumber"
                     docnumber = dirtyfield.SingleValue
                     cleanedupdoc.DocNumber = docnumber
-                    cleanedupdoc.DocNumber = dirtyfield.SingleValue
 
                 Case "InstrumentCode"
                     Dim inst As String = dirtyfield.SingleValue

@@ -45,7 +45,7 @@ Public Class LegalTextCleaner
                     ' Numeric text is reparsed so leading zeros drop: "007" becomes "7".
                     ' Non-numeric text such as "12N" is kept as it is.
                     If IsNumeric(twp) Then
-                        'get rid of nay leading zeros'
+                        'get rid of any leading zeros
                         twp = Val(twp & "").ToString
                     End If
 
@@ -65,7 +65,7 @@ Public Class LegalTextCleaner
 
                     ' Same leading-zero and zero-to-empty handling as Twp.
                     If IsNumeric(rge) Then
-                        'get rid of nay leading zeros'
+                        'get rid of any leading zeros
                         rge = Val(rge & "").ToString
                     End If
 
