@@ -167,7 +167,7 @@ Partial Public Class frmMain
     End Sub
 
     Sub ConvertRelatedDocs(ByVal conSrc As OleDbConnection, ByVal conDest As SqlConnection)
-        Dim cmdSrc As New OleDbCommand, cmdDestLookup As New OleDbCommand, cmdDest As New SqlCommand
+        Dim cmdSrc As New OleDbCommand, cmdDest As New SqlCommand
         Dim sqlSrc As String, sqlDest As String
         Dim drSrc As OleDbDataReader 'in Drasarex
         Dim relatedDocID As Integer, docID As Integer
@@ -180,7 +180,6 @@ Partial Public Class frmMain
         'get data source
 
         cmdSrc.Connection = conSrc
-        cmdDestLookup.Connection = conSrc
         cmdDest.Connection = conDest
 
         sqlSrc = "SELECT DISTINCT [CROSS REFERENCE], [CROSS REFERENCE #] FROM RC47FILES_RCX11"
@@ -235,7 +234,7 @@ Partial Public Class frmMain
     End Sub
 
     Sub ConvertAssessorNumbers(ByVal conSrc As OleDbConnection, ByVal conDest As SqlConnection)
-        Dim cmdSrc As New OleDbCommand, cmdDestLookup As New OleDbCommand, cmdDest As New SqlCommand
+        Dim cmdSrc As New OleDbCommand, cmdDest As New SqlCommand
         Dim sqlSrc As String, sqlDest As String
         Dim drSrc As OleDbDataReader 'in Drasarex
         Dim docNumber As String, parcel As String, docID As Integer
@@ -245,7 +244,6 @@ Partial Public Class frmMain
         'get data source
 
         cmdSrc.Connection = conSrc
-        cmdDestLookup.Connection = conSrc
         cmdDest.Connection = conDest
 
         sqlSrc = "SELECT DISTINCT [DOCUMENT #], [PARCEL #] FROM RC47FILES_RCPCX"

@@ -302,17 +302,16 @@ Partial Public Class frmMain
 
         srcFolder = New IO.DirectoryInfo(strSearchPath)
 
-        Dim intRecurs As String
+        Dim subfolders As SearchOption
 
         If chkSearch.Checked Then
-            intRecurs = "1"
+            subfolders = SearchOption.AllDirectories
         Else
-            intRecurs = "0"
+            subfolders = SearchOption.TopDirectoryOnly
         End If
 
-        ' CType turns "1" into SearchOption.AllDirectories and "0" into TopDirectoryOnly, so the
-        ' checkbox decides whether subfolders are searched.
-        For Each fi2 As System.IO.FileInfo In srcFolder.GetFiles("*.TIF", CType(intRecurs, System.IO.SearchOption))
+        ' The checkbox decides whether subfolders are searched.
+        For Each fi2 As System.IO.FileInfo In srcFolder.GetFiles("*.TIF", subfolders)
 
             Dim sourceFileName As String = fi2.Name
 

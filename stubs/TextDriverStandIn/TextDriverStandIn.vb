@@ -167,13 +167,13 @@ Module TextDriverStandIn
         Directory.CreateDirectory(Path.GetDirectoryName(link))
         IO.File.Delete(link)
         If symlink(file, link) <> 0 Then Throw New IOException("cannot link " & link & " to the file")
-        Dim table As String = Q(base) & "." & Q(ext)
-        Dim create As String = "CREATE TABLE " & table & " (" & String.Join(", ", names.Select(Function(c) Q(c) & " varchar(" & width & ")")) & ")" &
-            " ENGINE=CONNECT TABLE_TYPE=CSV FILE_NAME=" & S(link) & " HEADER=" & If(header, "1", "0") & " SEP_CHAR=" & S(sep) &
-            If(quote.ToLower() = "none", " QUOTED=0", " QUOTED=1 QCHAR=" & S(quote)) & " DEFAULT CHARSET=latin1"
+        Dim table As String = QuoteName(base) & "." & QuoteName(ext)
+        Dim create As String = "CREATE TABLE " & table & " (" & String.Join(", ", names.Select(Function(c) QuoteName(c) & " varchar(" & width & ")")) & ")" &
+            " ENGINE=CONNECT TABLE_TYPE=CSV FILE_NAME=" & QuoteText(link) & " HEADER=" & If(header, "1", "0") & " SEP_CHAR=" & QuoteText(sep) &
+            If(quote.ToLower() = "none", " QUOTED=0", " QUOTED=1 QCHAR=" & QuoteText(quote)) & " DEFAULT CHARSET=latin1"
         Using con As New OdbcConnection("Driver={MariaDB Unicode};Server=127.0.0.1;Port=" & mariaDbPort & ";User=melterex;Password=melterex")
             con.Open()
-            For Each statement As String In {"CREATE DATABASE IF NOT EXISTS " & Q(base), "DROP TABLE IF EXISTS " & table, create}
+            For Each statement As String In {"CREATE DATABASE IF NOT EXISTS " & QuoteName(base), "DROP TABLE IF EXISTS " & table, create}
                 Using cmd As New OdbcCommand(statement, con)
                     cmd.ExecuteNonQuery()
                 End Using
@@ -181,11 +181,11 @@ Module TextDriverStandIn
         End Using
     End Sub
 
-    Private Function Q(name As String) As String
+    Private Function QuoteName(name As String) As String
         Return "`" & name.Replace("`", "``") & "`"
     End Function
 
-    Private Function S(text As String) As String
+    Private Function QuoteText(text As String) As String
         Return "'" & text.Replace("\", "\\").Replace("'", "''") & "'"
     End Function
 End Module
