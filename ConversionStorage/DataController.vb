@@ -16,8 +16,8 @@ Public Class DataController
     Public Shared ReadOnly Property Transactions As New TransactionStore
     Public Shared ReadOnly Property Legals As New LegalStore
     Public Shared ReadOnly Property Parties As New PartyStore
-    Public Shared ReadOnly Property MarriageLicense As New MarriageLicenseStore
-    Public Shared ReadOnly Property MarriageParty As New MarriagePartyStore
+    Public Shared ReadOnly Property MarriageLicenses As New MarriageLicenseStore
+    Public Shared ReadOnly Property MarriageParties As New MarriagePartyStore
     Public Shared ReadOnly Property Images As New ImageStore
 
 End Class

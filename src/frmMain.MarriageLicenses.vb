@@ -300,7 +300,7 @@ Partial Public Class frmMain
 
             ' Must run before the IDENT_CURRENT query below, which reads the identity this insert
             ' produced.
-            ConversionStorage.DataController.MarriageLicense.StoreLicenses(licenses)
+            ConversionStorage.DataController.MarriageLicenses.StoreLicenses(licenses)
 
             ' IDENT_CURRENT returns the last identity generated for the table by any session.
             ' licID is only this license's ID if nothing else inserts into MarriageLicenses
@@ -612,7 +612,7 @@ Partial Public Class frmMain
             parties.Add(partyTemp)
             ' As with the license, this must run right before the IDENT_CURRENT query that reads
             ' the new party's ID.
-            ConversionStorage.DataController.MarriageParty.StoreMarriageParties(parties)
+            ConversionStorage.DataController.MarriageParties.StoreMarriageParties(parties)
 
             ' Same rule as for licID: partyID is only this party's ID if no other insert into
             ' MarriageParties happens in between.
@@ -978,7 +978,7 @@ Partial Public Class frmMain
             End With
 
             parties2.Add(partyTemp2)
-            ConversionStorage.DataController.MarriageParty.StoreMarriageParties(parties2)
+            ConversionStorage.DataController.MarriageParties.StoreMarriageParties(parties2)
 
             ' Same IDENT_CURRENT rule as above; partyID2 must not be read before
             ' StoreMarriageParties returns.
