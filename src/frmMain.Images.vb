@@ -40,7 +40,6 @@ Partial Public Class frmMain
         Dim path As String
         Dim newFile As String
         Dim deptRelDir As String
-        Dim intSearch As String
         Dim fi2 As System.IO.FileInfo
         Dim strSearchPath As String
 
@@ -254,12 +253,6 @@ Partial Public Class frmMain
 
             End While
             dtrSrc.Close()
-
-            If chkSearch.Checked Then
-                intSearch = "1"
-            Else
-                intSearch = "0"
-            End If
 
             cmdSrc.Dispose()
             cmdDest.Dispose()
